@@ -74,11 +74,10 @@ Public Class clsMenu
             If i = 0 Then
                 Exit Sub
             End If
-            ' If the menu already holds the convert verb, it is not added again. IfAddMenu then
-            ' stays False until Init runs again, and ExecuteMenuItem only acts while it is True.
+            ' If the menu already holds the convert verb, it is left as it is.
             For ii = i To 1 Step -1
                 If verbs.Item(ii).ID = "DMFoxitConvertMenu.Call" Then
-                    IfAddMenu = False
+                    Exit Sub
                 End If
 
             Next
@@ -194,13 +193,14 @@ Public Class clsMenu
                 ' Joined with no separator, so InstallPath is expected to end with a backslash.
                 ConverToPdfPath = targetPath + targetAppName
 
-                Dim Myprocess As New Process()
-                With Myprocess.StartInfo
-                    .UseShellExecute = True
-                    .Arguments = CopyFileName
-                    .FileName = ConverToPdfPath
-                End With
-                Myprocess.Start()
+                Using Myprocess As New Process()
+                    With Myprocess.StartInfo
+                        .UseShellExecute = True
+                        .Arguments = CopyFileName
+                        .FileName = ConverToPdfPath
+                    End With
+                    Myprocess.Start()
+                End Using
             End If
 
         Catch ex As Exception

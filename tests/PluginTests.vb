@@ -71,12 +71,12 @@ Public Class PluginTests
         ' A PDF first, in any case, greys the verb.
         Client.AddMenuItems(app, New DocProfiles(Document("scan.PDF"), Document("b.docx")), menu)
         Assert.Equal(MenuItemState.MENU_DISABLED Or MenuItemState.MENU_GRAYED, menu.Item(4).State)
-        ' A menu that already holds the verb gets no second one, and the command then does nothing.
+        ' A menu that already holds the verb gets no second one, and the command still works.
         Dim profiles As New DocProfiles(Document("c.docx"))
         Client.AddMenuItems(app, profiles, menu)
         Assert.Equal(5, menu.Count)
         plugin.ExecuteMenuItem(profiles, "DMFoxitConvertMenu.Call")
-        Assert.False(Copied("c.docx"))
+        Assert.True(Copied("c.docx"))
     End Sub
 
     <Fact>
