@@ -17,7 +17,7 @@ Public Class clsMenu
     Public Sub Init(ByVal pApp As IApplication) Implements Hummingbird.DM.Extensions.Interop.DOCSObjects.IOMEventHandler.Init
 
         Try
-            Dim connected As Integer = connector.Connect(pApp, Me)
+            InterfaceConnected = connector.Connect(pApp, Me)
             IfAddMenu = True
         Catch ex As Exception
             System.Windows.Forms.MessageBox.Show("Error loading Conver to pdf COM." & Environment.NewLine & " Please contact your IT Administrator immediately! " & ex.Message, "Error", MessageBoxButtons.OK)
